@@ -34,6 +34,7 @@ Module Board
         grantpt(master)
         unlockpt(master)
         Dim port As String = Marshal.PtrToStringAnsi(ptsname(master))
+        IO.File.WriteAllText(record, "")
         Register(port)
         Console.WriteLine(port)
 
