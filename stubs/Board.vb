@@ -24,6 +24,12 @@ Module Board
     End Function
     <DllImport("libc")> Private Function read(ByVal fd As Integer, ByVal buf() As Byte, ByVal count As IntPtr) As IntPtr
     End Function
+    <DllImport("libc")> Private Function open(ByVal path As String, ByVal flags As Integer) As Integer
+    End Function
+    <DllImport("libc")> Private Function tcflush(ByVal fd As Integer, ByVal queue As Integer) As Integer
+    End Function
+    <DllImport("libc")> Private Function close(ByVal fd As Integer) As Integer
+    End Function
     <DllImport("libc")> Private Function write(ByVal fd As Integer, ByVal buf() As Byte, ByVal count As IntPtr) As IntPtr
     End Function
 
@@ -40,14 +46,23 @@ Module Board
 
         Dim frame As New List(Of Byte)
         Dim buf(255) As Byte
+        Dim opened As Boolean = False
         Do
             Dim n As Integer = read(master, buf, New IntPtr(buf.Length)).ToInt32
             If n <= 0 Then
-                ' The program has the port closed: a frame in progress is dropped.
-                frame.Clear()
+                If opened Then
+                    ' The program closed the port: as a cable's driver does, what it left unread
+                    ' is dropped (TCIFLUSH), and so is a frame in progress.
+                    Dim slave As Integer = open(port, O_RDWR Or O_NOCTTY)
+                    tcflush(slave, 0)
+                    close(slave)
+                    frame.Clear()
+                    opened = False
+                End If
                 Threading.Thread.Sleep(20)
                 Continue Do
             End If
+            opened = True
             For k As Integer = 0 To n - 1
                 If frame.Count = 0 AndAlso buf(k) = &HC1 Then
                     IO.File.WriteAllText(record, "")
