@@ -86,7 +86,7 @@ Public Class frmMainTests
                 blocks = IO.File.ReadAllLines(BoardRecord).Select(Function(b) b.Substring(0, 6)).ToArray()
                 If blocks.SequenceEqual(expected) Then Exit For
             Next
-            program.Kill()
+            If Not program.HasExited Then program.Kill()
             Assert.Equal(expected, blocks)
         End Using
     End Sub
