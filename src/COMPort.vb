@@ -95,20 +95,25 @@ Public Class COMPort
                         ' LCase lets the stored GUID match in any letter case.
                         If LCase(ClassGUID) = "{4d36e978-e325-11ce-bfc1-08002be10318}" Then 'This is "ClassGUID" for com ports
                             Try
-                                Dim DParam As RegistryKey = DevLvl3.OpenSubKey("Device Parameters")
-                                ' HardwareID is a multi-string value, so only its first entry is
-                                ' kept. A missing "Device Parameters" key or HardwareID value
-                                ' throws here, and that port is left out.
-                                RV.Add(New COMPort(NTS(DParam.GetValue("PortName")), NTS(DevLvl3.GetValue("DeviceDesc")), NTS(DevLvl3.GetValue("FriendlyName")), NTS(DevLvl3.GetValue("HardwareID")(0))))
+                                Using DParam As RegistryKey = DevLvl3.OpenSubKey("Device Parameters")
+                                    ' HardwareID is a multi-string value, so only its first entry is
+                                    ' kept. A missing "Device Parameters" key or HardwareID value
+                                    ' throws here, and that port is left out.
+                                    RV.Add(New COMPort(NTS(DParam.GetValue("PortName")), NTS(DevLvl3.GetValue("DeviceDesc")), NTS(DevLvl3.GetValue("FriendlyName")), NTS(DevLvl3.GetValue("HardwareID")(0))))
+                                End Using
 
                             Catch ex As Exception
                                 'This happens if the port isn't registered in this registry for some reason. Ignore it.
                             End Try
                         End If
                     End If
+                    DevLvl3.Close()
                 Next
+                DevLvl2.Close()
             Next
+            EnumLvl1.Close()
         Next
+        RegEnum.Close()
         Return RV
     End Function
 
@@ -137,6 +142,7 @@ Public Class COMPort
                     End If
                 Next
             Next
+            HWComms.Close()
         End If
         Return RV
     End Function

@@ -101,66 +101,67 @@ Public Class HexFile18F
     End Function
 
     Private Sub ReadHexFile18F(ByVal Path As String)
-        Dim StrReader As New System.IO.StreamReader(Path)
-        Dim RawLine As String
-        Dim LineType As String
-        Dim LinearAddress As UInt32
-        Dim Offset As UInt16
-        Dim LinearOffset As UInt16 = 0
+        Using StrReader As New System.IO.StreamReader(Path)
+            Dim RawLine As String
+            Dim LineType As String
+            Dim LinearAddress As UInt32
+            Dim Offset As UInt16
+            Dim LinearOffset As UInt16 = 0
 
-        Do Until StrReader.EndOfStream 'Or EOF marker
-            RawLine = StrReader.ReadLine
-            ' A blank line before the end-of-file record aborts the whole parse.
-            If Len(RawLine) = 0 Then
-                StrReader.Close()
-                Throw New Exception("HEX file structure invalid (zero-length line).")
-            End If
-
-            'Read Header
-            If RawLine(0) = ":" Then
-                'Get Record Type
-                LineType = RawLine(7) & RawLine(8)
-
-                If LineType = cData_Rec Then
-
-                    'Get the starting address
-                    Offset = Convert.ToInt32(RawLine(3) & RawLine(4) & RawLine(5) & RawLine(6), 16)
-                    ' After a linear record of 0030 and an offset of &H0004, the address is
-                    ' &H300004, which falls in the config range.
-                    LinearAddress = Offset + LinearOffset * &H10000
-
-                    'Deal with blank address spaces between memory arrays
-                    If LinearAddress < &H200000 Then    'program flash
-                        ' Only code bytes are counted, record by record, so a record that
-                        ' overwrites an earlier one is counted twice.
-                        _UsedCode += ReadHexDataLine(RawLine, _Code, LinearAddress)
-                    ElseIf LinearAddress < &H300000 Then '(User ID locations start at &H200000 in old PIC18s (for example 18F4525).
-                        ' The non-code ranges index their arrays by the 16-bit Offset alone, so
-                        ' &H300004 writes ConfigFuses(4) and &HF00000 writes EEPROM_Data(0).
-                        ReadHexDataLine(RawLine, _UserID, Offset)
-                    ElseIf LinearAddress < &H400000 Then
-                        ReadHexDataLine(RawLine, _ConfigFuses, Offset)
-                    ElseIf LinearAddress < &HF00000 Then
-                        'do nothing
-                    Else
-                        _Used_EEPROM_Data += ReadHexDataLine(RawLine, _EEPROM_Data, Offset)
-                    End If
-
-                ElseIf LineType = cLinear_Rec Then
-                    ' Only characters 11-12 are read, the low byte of the upper address word;
-                    ' "0030" gives &H30.
-                    LinearOffset = Convert.ToUInt16(RawLine(11) & RawLine(12), 16)
-                ElseIf LineType = cEOF_Rec Then
-                    ' Lines after the end-of-file record are never read; record types other than
-                    ' 00, 01 and 04 are skipped.
-                    Exit Do
+            Do Until StrReader.EndOfStream 'Or EOF marker
+                RawLine = StrReader.ReadLine
+                ' A blank line before the end-of-file record aborts the whole parse.
+                If Len(RawLine) = 0 Then
+                    StrReader.Close()
+                    Throw New Exception("HEX file structure invalid (zero-length line).")
                 End If
-            Else
-                StrReader.Close()
-                Throw New Exception("HEX file structure invalid.")
-            End If
-        Loop
-        StrReader.Close()
+
+                'Read Header
+                If RawLine(0) = ":" Then
+                    'Get Record Type
+                    LineType = RawLine(7) & RawLine(8)
+
+                    If LineType = cData_Rec Then
+
+                        'Get the starting address
+                        Offset = Convert.ToInt32(RawLine(3) & RawLine(4) & RawLine(5) & RawLine(6), 16)
+                        ' After a linear record of 0030 and an offset of &H0004, the address is
+                        ' &H300004, which falls in the config range.
+                        LinearAddress = Offset + LinearOffset * &H10000
+
+                        'Deal with blank address spaces between memory arrays
+                        If LinearAddress < &H200000 Then    'program flash
+                            ' Only code bytes are counted, record by record, so a record that
+                            ' overwrites an earlier one is counted twice.
+                            _UsedCode += ReadHexDataLine(RawLine, _Code, LinearAddress)
+                        ElseIf LinearAddress < &H300000 Then '(User ID locations start at &H200000 in old PIC18s (for example 18F4525).
+                            ' The non-code ranges index their arrays by the 16-bit Offset alone, so
+                            ' &H300004 writes ConfigFuses(4) and &HF00000 writes EEPROM_Data(0).
+                            ReadHexDataLine(RawLine, _UserID, Offset)
+                        ElseIf LinearAddress < &H400000 Then
+                            ReadHexDataLine(RawLine, _ConfigFuses, Offset)
+                        ElseIf LinearAddress < &HF00000 Then
+                            'do nothing
+                        Else
+                            _Used_EEPROM_Data += ReadHexDataLine(RawLine, _EEPROM_Data, Offset)
+                        End If
+
+                    ElseIf LineType = cLinear_Rec Then
+                        ' Only characters 11-12 are read, the low byte of the upper address word;
+                        ' "0030" gives &H30.
+                        LinearOffset = Convert.ToUInt16(RawLine(11) & RawLine(12), 16)
+                    ElseIf LineType = cEOF_Rec Then
+                        ' Lines after the end-of-file record are never read; record types other than
+                        ' 00, 01 and 04 are skipped.
+                        Exit Do
+                    End If
+                Else
+                    StrReader.Close()
+                    Throw New Exception("HEX file structure invalid.")
+                End If
+            Loop
+            StrReader.Close()
+        End Using
     End Sub
 
 End Class

@@ -346,6 +346,7 @@ Public Class frmMain
 
         Catch ex As Exception
             lblStatus.Text = "Error: " & ex.Message
+            port.Close()
             Application.DoEvents()
         End Try
     End Sub

@@ -67,6 +67,9 @@ Public Class frmMainTests
         Assert.Equal("HEX file not found", Write(HexPath & ".missing"))
         IO.File.WriteAllLines(HexPath, {"080000000102030405060708D4"})
         Assert.Equal("HEX file structure invalid.", Write(HexPath))
+        ' A cut-off line fails inside the reader; the file must be closed so it can be fixed.
+        IO.File.WriteAllLines(HexPath, {":0800"})
+        Assert.Equal(New IndexOutOfRangeException().Message, Write(HexPath))
         IO.File.WriteAllLines(HexPath, {":00000001FF"})
         Dim ports As ComboBox = Find(Of ComboBox)("cboPort")
         ports.SelectedIndex = ports.Items.Add("/dev/no-such-port")
