@@ -59,7 +59,7 @@ Public Class COMPort
     ''' Registry values that are absent come back as Nothing; they are turned into an empty string
     ''' so the COMPort properties hold text rather than Nothing.
     ''' </summary>
-    Private Shared Function NTS(ByVal value As Object) As String
+    Private Shared Function NullToString(ByVal value As Object) As String
         If value Is Nothing Then
             Return ""
         Else
@@ -99,7 +99,7 @@ Public Class COMPort
                                     ' HardwareID is a multi-string value, so only its first entry is
                                     ' kept. A missing "Device Parameters" key or HardwareID value
                                     ' throws here, and that port is left out.
-                                    RV.Add(New COMPort(NTS(DParam.GetValue("PortName")), NTS(DevLvl3.GetValue("DeviceDesc")), NTS(DevLvl3.GetValue("FriendlyName")), NTS(DevLvl3.GetValue("HardwareID")(0))))
+                                    RV.Add(New COMPort(NullToString(DParam.GetValue("PortName")), NullToString(DevLvl3.GetValue("DeviceDesc")), NullToString(DevLvl3.GetValue("FriendlyName")), NullToString(DevLvl3.GetValue("HardwareID")(0))))
                                 End Using
 
                             Catch ex As Exception

@@ -166,9 +166,9 @@ Public Class frmMain
         lblStatus.Text = "Establishing communication"
         Application.DoEvents()
 
-        Dim COMPort As String
+        Dim strPort As String
         If cboPort.SelectedIndex <> 0 Then
-            COMPort = cboPort.SelectedItem
+            strPort = cboPort.SelectedItem
         Else
             ' An empty Tag means nothing was detected when the list was built, so the scan is
             ' repeated; if it still finds nothing, the empty name makes opening the port fail into
@@ -176,12 +176,12 @@ Public Class frmMain
             If cboPort.Tag = "" Then
                 GetComPorts()
             End If
-            COMPort = cboPort.Tag
+            strPort = cboPort.Tag
         End If
 
         Dim port As SerialPort
         Try
-            port = New SerialPort(COMPort)
+            port = New SerialPort(strPort)
             port.BaudRate = 115200
             port.Open()
         Catch excpt As Exception
