@@ -93,7 +93,7 @@ Public Class HexFile18F
 
         For idx = 0 To RecordLength - 1
             CharNum = idx * 2
-            DestArray(Offset + idx) = Convert.ToUInt16(SourceLine(CharNum + 9) & SourceLine(CharNum + 10), 16)
+            DestArray(Offset + idx) = Convert.ToByte(SourceLine(CharNum + 9) & SourceLine(CharNum + 10), 16)
         Next
 
         Return (RecordLength)
@@ -124,7 +124,7 @@ Public Class HexFile18F
                     If LineType = cData_Rec Then
 
                         'Get the starting address
-                        Offset = Convert.ToInt32(RawLine(3) & RawLine(4) & RawLine(5) & RawLine(6), 16)
+                        Offset = Convert.ToUInt16(RawLine(3) & RawLine(4) & RawLine(5) & RawLine(6), 16)
                         ' After a linear record of 0030 and an offset of &H0004, the address is
                         ' &H300004, which falls in the config range.
                         LinearAddress = Offset + LinearOffset * &H10000
